@@ -285,8 +285,7 @@ Public Class FENDEVEXBookLayoutManager
 
         ' AppRef gives the running ArcMap application, so this only works when the class is loaded
         ' inside ArcMap.
-        Dim t As Type = Type.GetTypeFromProgID("esriFramework.AppRef")
-        Dim app As Object = Activator.CreateInstance(t)
+        Dim app As Object = CreateObject("esriFramework.AppRef")
         pApplication = CType(app, IApplication)
 
         If ExistsInCollection(BookCollection.GetAllLayoutKeys, TemplateKey) = False Then Exit Sub
@@ -306,8 +305,7 @@ Public Class FENDEVEXBookLayoutManager
         Dim pMxDocument As IMxDocument
         Dim pObjectCopy As IObjectCopy
 
-        Dim t As Type = Type.GetTypeFromProgID("esriFramework.AppRef")
-        Dim app As Object = Activator.CreateInstance(t)
+        Dim app As Object = CreateObject("esriFramework.AppRef")
         pApplication = CType(app, IApplication)
 
         pMxDocument = pApplication.Document
@@ -346,8 +344,7 @@ Public Class FENDEVEXBookLayoutManager
         pLicenseInitialized = False
         If Common_Functions.LicenseLevel(pLicenseInitialized) < 2 Then Exit Sub
 
-        Dim t As Type = Type.GetTypeFromProgID("esriFramework.AppRef")
-        Dim app As Object = Activator.CreateInstance(t)
+        Dim app As Object = CreateObject("esriFramework.AppRef")
         appNew = CType(app, IApplication)
 
         Key = MakeLayoutKey(SectionKey)
@@ -415,8 +412,7 @@ Public Class FENDEVEXBookLayoutManager
             Err.Raise(vbObjectError + 513, "FENDEVEXBookLayoutManager.Copy", "Key does not exist in Layout Collection")
         End If
 
-        Dim t As Type = Type.GetTypeFromProgID("esriFramework.AppRef")
-        Dim app As Object = Activator.CreateInstance(t)
+        Dim app As Object = CreateObject("esriFramework.AppRef")
         appNew = CType(app, IApplication)
 
         Layouts = BookCollection.GetLayouts
@@ -449,8 +445,7 @@ Public Class FENDEVEXBookLayoutManager
         pLicenseInitialized = False
         If Common_Functions.LicenseLevel(pLicenseInitialized) < 2 Then Exit Sub
 
-        Dim t As Type = Type.GetTypeFromProgID("esriFramework.AppRef")
-        Dim app As Object = Activator.CreateInstance(t)
+        Dim app As Object = CreateObject("esriFramework.AppRef")
         appNew = CType(app, IApplication)
 
         Key = MakeLayoutKey(SectionKey)

@@ -16,6 +16,9 @@ End Enum
 Partial Public Class clsExtension
     Implements IExtension, IPersistVariant
 
+    Private m_application As IApplication
+    Private m_docEvents As ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event
+
 #Region "Component Category Registration"
     <ComRegisterFunction(), ComVisibleAttribute(False)> _
     Public Shared Sub RegisterFunction(ByVal registerType As Type)
@@ -65,6 +68,13 @@ Partial Public Class clsExtension
         ' Set up document event
         SetUpDocumentEvent(m_application.Document)
         BookCollection.InitializeBookCollection()
+    End Sub
+
+    Private Sub SetUpDocumentEvent(ByVal myDocument As IDocument)
+        m_docEvents = CType(myDocument, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event)
+        AddHandler m_docEvents.NewDocument, AddressOf OnNewDocument
+        AddHandler m_docEvents.OpenDocument, AddressOf OnOpenDocument
+        AddHandler m_docEvents.CloseDocument, AddressOf OnCloseDocument
     End Sub
 
     Private Sub OnNewDocument()
