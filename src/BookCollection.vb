@@ -1640,7 +1640,7 @@ Module BookCollection
                             SubPage = SubPage - 1
                         End If
                         For Cnt2 = 1 To CountTemplatePages(SubPageKey)
-                            SubPageCol.Add(SubPageKey & "$" & Cnt2, , , SubPage + Cnt2)
+                            SubPageCol.Add(SubPageKey & "$" & Cnt2, , SubPage + Cnt2)
                         Next Cnt2
                     End If
                 Else
