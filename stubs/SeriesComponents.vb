@@ -16,13 +16,37 @@ Friend Module ElementSettings
     End Function
 End Module
 
+''' <summary>
+''' What the map series and series index stand-ins share: the settings of the element last set.
+''' </summary>
+Public MustInherit Class PagedSettingsManager
+    Protected m_settings As IPropertySet
+
+    Public Sub Reset()
+        m_settings = Nothing
+    End Sub
+    Public ReadOnly Property DefaultPage As Integer
+        Get
+            Return m_settings.GetProperty("DefaultPage")
+        End Get
+    End Property
+    Public ReadOnly Property PageName(ByVal Page As Integer) As String
+        Get
+            Return m_settings.GetProperty("PageNames")(Page - 1)
+        End Get
+    End Property
+    Public Sub SetDefaultPageNumber(ByVal Page As Integer, ByVal Key As String)
+        m_settings.SetProperty("DefaultPage", Page)
+    End Sub
+End Class
+
 Namespace FENDEVEXMapSeries
     ''' <summary>
     ''' A map series frame holds "MapSeries": StartingPage, PageCount, DefaultPage and, where its
     ''' pages have names, PageNames (one per page).
     ''' </summary>
     Public Class FENDEVEXMapSeriesManager
-        Private m_settings As IPropertySet
+        Inherits PagedSettingsManager
 
         Public Function IsMapSeriesFrame(ByVal MapFrame As IMapFrame) As Boolean
             Return ElementSettings.Read(MapFrame, "MapSeries") IsNot Nothing
@@ -33,9 +57,6 @@ Namespace FENDEVEXMapSeries
         Public Function HasPageNames(ByVal MapFrame As IMapFrame) As Boolean
             Return ElementSettings.Read(MapFrame, "MapSeries").GetProperty("PageNames") IsNot Nothing
         End Function
-        Public Sub Reset()
-            m_settings = Nothing
-        End Sub
         Public Sub SetMapFrame(ByVal MapFrame As IMapFrame)
             m_settings = ElementSettings.Read(MapFrame, "MapSeries")
         End Sub
@@ -49,19 +70,6 @@ Namespace FENDEVEXMapSeries
                 Return m_settings.GetProperty("PageCount")
             End Get
         End Property
-        Public ReadOnly Property DefaultPage As Integer
-            Get
-                Return m_settings.GetProperty("DefaultPage")
-            End Get
-        End Property
-        Public ReadOnly Property PageName(ByVal Page As Integer) As String
-            Get
-                Return m_settings.GetProperty("PageNames")(Page - 1)
-            End Get
-        End Property
-        Public Sub SetDefaultPageNumber(ByVal Page As Integer, ByVal Key As String)
-            m_settings.SetProperty("DefaultPage", Page)
-        End Sub
     End Class
 End Namespace
 
@@ -126,7 +134,7 @@ Namespace FENDEVEXSeriesIndex
     ''' A series index group element holds "SeriesIndex": PageNames, one per page, and DefaultPage.
     ''' </summary>
     Public Class FENDEVEXSeriesIndexManager
-        Private m_settings As IPropertySet
+        Inherits PagedSettingsManager
 
         Public Function IsSeriesIndexElement(ByVal GroupElement As IGroupElement) As Boolean
             Return ElementSettings.Read(GroupElement, "SeriesIndex") IsNot Nothing
@@ -134,9 +142,6 @@ Namespace FENDEVEXSeriesIndex
         Public Function CanDrawIndex(ByVal GroupElement As IGroupElement) As Boolean
             Return ElementSettings.Read(GroupElement, "SeriesIndex").GetProperty("PageNames").Length > 0
         End Function
-        Public Sub Reset()
-            m_settings = Nothing
-        End Sub
         Public Sub SetIndexElement(ByVal GroupElement As IGroupElement)
             m_settings = ElementSettings.Read(GroupElement, "SeriesIndex")
         End Sub
@@ -145,19 +150,6 @@ Namespace FENDEVEXSeriesIndex
                 Return m_settings.GetProperty("PageNames").Length
             End Get
         End Property
-        Public ReadOnly Property PageName(ByVal Page As Integer) As String
-            Get
-                Return m_settings.GetProperty("PageNames")(Page - 1)
-            End Get
-        End Property
-        Public ReadOnly Property DefaultPage As Integer
-            Get
-                Return m_settings.GetProperty("DefaultPage")
-            End Get
-        End Property
-        Public Sub SetDefaultPageNumber(ByVal Page As Integer, ByVal Key As String)
-            m_settings.SetProperty("DefaultPage", Page)
-        End Sub
     End Class
 End Namespace
 
