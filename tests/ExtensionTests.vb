@@ -1,4 +1,3 @@
-Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Framework
 Imports Microsoft.Win32
