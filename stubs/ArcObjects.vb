@@ -329,46 +329,57 @@ Namespace ESRI.ArcGIS.Carto
     End Class
 
     ''' <summary>
+    ''' Elements in order and a place among them: NextElement gives each in turn, then Nothing.
+    ''' </summary>
+    <Serializable()> Friend Class ElementSequence
+        Inherits List(Of IElement)
+        Private m_position As Integer
+
+        Public Sub Rewind()
+            m_position = 0
+        End Sub
+        Public Function NextElement() As IElement
+            If m_position >= Count Then Return Nothing
+            m_position += 1
+            Return Me(m_position - 1)
+        End Function
+    End Class
+
+    ''' <summary>
     ''' An element that enumerates the elements it holds: Next gives each in turn, then Nothing.
     ''' </summary>
     <Serializable()> Public Class EnumElementClass
         Inherits ElementClass
         Implements IEnumElement
-        Private ReadOnly m_elements As New List(Of IElement)
-        Private m_position As Integer
+        Private ReadOnly m_elements As New ElementSequence
 
         Public Sub AddElement(ByVal Element As IElement)
             m_elements.Add(Element)
         End Sub
         Public Sub Reset() Implements IEnumElement.Reset
-            m_position = 0
+            m_elements.Rewind()
         End Sub
         Public Function [Next]() As IElement Implements IEnumElement.Next
-            If m_position >= m_elements.Count Then Return Nothing
-            m_position += 1
-            Return m_elements(m_position - 1)
+            Return m_elements.NextElement()
         End Function
     End Class
 
     <Serializable()> Public Class PageLayoutClass
         Implements IPageLayout, IGraphicsContainer, IActiveView
-        Private ReadOnly m_elements As New List(Of IElement)
-        Private m_position As Integer
+        Private ReadOnly m_elements As New ElementSequence
 
         Public Sub AddElement(ByVal Element As IElement) Implements IGraphicsContainer.AddElement
             m_elements.Add(Element)
         End Sub
         Public Sub DeleteAllElements() Implements IGraphicsContainer.DeleteAllElements
             m_elements.Clear()
-            m_position = 0
+            m_elements.Rewind()
         End Sub
         Public Sub Reset() Implements IGraphicsContainer.Reset
-            m_position = 0
+            m_elements.Rewind()
         End Sub
         Public Function [Next]() As IElement Implements IGraphicsContainer.Next
-            If m_position >= m_elements.Count Then Return Nothing
-            m_position += 1
-            Return m_elements(m_position - 1)
+            Return m_elements.NextElement()
         End Function
         Public Sub ZoomToWhole() Implements IPageLayout.ZoomToWhole
         End Sub

@@ -113,10 +113,7 @@ Public Class PageTests
         Open(B, S, T, T2)
         Place(Manager, T, Series(1, 3))
         Place(Manager, T2, Series(1, 2))
-        Dim Properties As ESRI.ArcGIS.esriSystem.IPropertySet = Manager.SectionProperties(S).GetProperty(T2)
-        For i As Integer = 0 To NamesAndValues.Length - 1 Step 2
-            Properties.SetProperty(NamesAndValues(i), NamesAndValues(i + 1))
-        Next
+        Manager.SectionProperties(S).SetProperty(T2, Settings(New Object() {"Method", "Add", "AddMethod", "AddToEnd"}.Concat(NamesAndValues).ToArray))
         Assert.Equal(Manager.SectionPageTemplateKeys(S).Count, Manager.SectionPageCount(S))
         Return Items(Manager.SectionPageTemplateKeys(S)).Select(Function(k) k.Replace(S & "Template000", "")).ToArray
     End Function
