@@ -48,16 +48,30 @@ Namespace ESRI.ArcGIS.esriSystem
     ''' </summary>
     Public Class VariantStreamClass
         Implements IVariantStream
-        Private ReadOnly m_values As New List(Of Object)
-        Private m_position As Integer
+        Private ReadOnly m_values As New Sequence(Of Object)
 
         Public Sub Write(ByVal Value As Object) Implements IVariantStream.Write
             m_values.Add(New ObjectCopyClass().Copy(Value))
         End Sub
         Public Function Read() As Object Implements IVariantStream.Read
-            If m_position >= m_values.Count Then Return Nothing
+            Return m_values.NextValue()
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Values in order and a place among them: NextValue gives each in turn, then Nothing.
+    ''' </summary>
+    <Serializable()> Friend Class Sequence(Of T)
+        Inherits List(Of T)
+        Private m_position As Integer
+
+        Public Sub Rewind()
+            m_position = 0
+        End Sub
+        Public Function NextValue() As T
+            If m_position >= Count Then Return Nothing
             m_position += 1
-            Return m_values(m_position - 1)
+            Return Me(m_position - 1)
         End Function
     End Class
 
@@ -328,22 +342,6 @@ Namespace ESRI.ArcGIS.Carto
         End Property
     End Class
 
-    ''' <summary>
-    ''' Elements in order and a place among them: NextElement gives each in turn, then Nothing.
-    ''' </summary>
-    <Serializable()> Friend Class ElementSequence
-        Inherits List(Of IElement)
-        Private m_position As Integer
-
-        Public Sub Rewind()
-            m_position = 0
-        End Sub
-        Public Function NextElement() As IElement
-            If m_position >= Count Then Return Nothing
-            m_position += 1
-            Return Me(m_position - 1)
-        End Function
-    End Class
 
     ''' <summary>
     ''' An element that enumerates the elements it holds: Next gives each in turn, then Nothing.
@@ -351,7 +349,7 @@ Namespace ESRI.ArcGIS.Carto
     <Serializable()> Public Class EnumElementClass
         Inherits ElementClass
         Implements IEnumElement
-        Private ReadOnly m_elements As New ElementSequence
+        Private ReadOnly m_elements As New esriSystem.Sequence(Of IElement)
 
         Public Sub AddElement(ByVal Element As IElement)
             m_elements.Add(Element)
@@ -360,13 +358,13 @@ Namespace ESRI.ArcGIS.Carto
             m_elements.Rewind()
         End Sub
         Public Function [Next]() As IElement Implements IEnumElement.Next
-            Return m_elements.NextElement()
+            Return m_elements.NextValue()
         End Function
     End Class
 
     <Serializable()> Public Class PageLayoutClass
         Implements IPageLayout, IGraphicsContainer, IActiveView
-        Private ReadOnly m_elements As New ElementSequence
+        Private ReadOnly m_elements As New esriSystem.Sequence(Of IElement)
 
         Public Sub AddElement(ByVal Element As IElement) Implements IGraphicsContainer.AddElement
             m_elements.Add(Element)
@@ -379,7 +377,7 @@ Namespace ESRI.ArcGIS.Carto
             m_elements.Rewind()
         End Sub
         Public Function [Next]() As IElement Implements IGraphicsContainer.Next
-            Return m_elements.NextElement()
+            Return m_elements.NextValue()
         End Function
         Public Sub ZoomToWhole() Implements IPageLayout.ZoomToWhole
         End Sub
