@@ -8,9 +8,11 @@ Imports ESRI.ArcGIS.esriSystem
 
 
 ''' <summary>
-''' Books, sections and layouts are linked only through key prefixes. Order lives only in the *Keys
-''' collections, and the name, property, layout and template collections are looked up by key. Keys
-''' must be unique within a collection, because Collection.Add raises an error on a duplicate key.
+''' Books, sections and layouts are linked only through key prefixes: a section key is its book key
+''' followed by "Section", and a layout key its section key followed by "Template". Order lives only
+''' in the *Keys collections, and the name, property, layout and template collections are looked up
+''' by key. Keys must be unique within a collection, because Collection.Add raises an error on a
+''' duplicate key.
 ''' </summary>
 Module BookCollection
     Dim LayoutKeys As Collection
@@ -79,9 +81,9 @@ Module BookCollection
         Dim Key As String
         For i = 1 To LayoutKeys.Count
             Key = LayoutKeys.Item(i)
-            ' Layouts belong to a section by a plain text prefix on the key, compared without case
-            ' under Option Compare Text. The result keeps the order of LayoutKeys.
-            If Left(Key, Len(SectionKey)) = SectionKey Then Col.Add(Key)
+            ' Layouts belong to the section whose key comes before "Template" in theirs, compared
+            ' without case under Option Compare Text. The result keeps the order of LayoutKeys.
+            If GetParentSectionKey(Key) = SectionKey Then Col.Add(Key)
         Next i
         GetLayoutKeys = Col
     End Function
@@ -91,7 +93,7 @@ Module BookCollection
         Dim Key As String
         For i = 1 To SectionKeys.Count
             Key = SectionKeys.Item(i)
-            If Left(Key, Len(BookKey)) = BookKey Then Col.Add(Key)
+            If GetParentBookKey(Key) = BookKey Then Col.Add(Key)
         Next i
         GetSectionKeys = Col
     End Function
@@ -107,7 +109,7 @@ Module BookCollection
         'Collect layout keys belonging to this section
         For i = 1 To LayoutKeys.Count
             Key = LayoutKeys.Item(i)
-            If Left(Key, Len(SectionKey)) = SectionKey Then Col.Add(Key)
+            If GetParentSectionKey(Key) = SectionKey Then Col.Add(Key)
         Next i
         'Translate keys to names and add them to a new collection
         For i = 1 To Col.Count
@@ -126,7 +128,7 @@ Module BookCollection
         'Collect section keys belonging to this book
         For i = 1 To SectionKeys.Count
             Key = SectionKeys.Item(i)
-            If Left(Key, Len(BookKey)) = BookKey Then Col.Add(Key)
+            If GetParentBookKey(Key) = BookKey Then Col.Add(Key)
         Next i
         'Translate keys to names and add them to a new collection
         For i = 1 To Col.Count
@@ -326,7 +328,7 @@ Module BookCollection
         Next i
         For i = 1 To Col.Count
             TempKey = Col.Item(i)
-            If Left(TempKey, Len(Key)) = Key Then DeleteLayout(TempKey)
+            If GetParentSectionKey(TempKey) = Key Then DeleteLayout(TempKey)
         Next i
 
         'Remove properties
@@ -367,7 +369,7 @@ Module BookCollection
         Next i
         For i = 1 To Col.Count
             TempKey = Col.Item(i)
-            If Left(TempKey, Len(Key)) = Key Then DeleteSection(TempKey)
+            If GetParentBookKey(TempKey) = Key Then DeleteSection(TempKey)
         Next i
     End Sub
     Sub ChangeLayoutName(ByRef Key As String, ByRef Name As String)
@@ -429,14 +431,15 @@ Module BookCollection
             End If
         Next i
         If CurrentPosition = 0 Then Exit Sub
-        If Move = 1 Then
+        ' The first book does not move up, nor the last book down.
+        If Move = 1 And CurrentPosition > 1 Then
             BookKeys.Remove(CurrentPosition)
             ' Inserting before the old position minus one moves the book up one place. Example:
             ' A,B,C with B moved up becomes B,A,C.
             BookKeys.Add(BookKey, , CurrentPosition - 1)
             Exit Sub
         End If
-        If Move = 2 Then
+        If Move = 2 And CurrentPosition < BookKeys.Count Then
             BookKeys.Remove(CurrentPosition)
             ' After removal the next book occupies the old position, so inserting after it moves
             ' the book down one place. Example: A,B,C with B moved down becomes A,C,B.
@@ -477,10 +480,10 @@ Module BookCollection
         Next i
         If CurrentPosition = 0 Then Exit Sub
         'Change the current position
-        If Move = 1 Then
+        If Move = 1 And CurrentPosition > 1 Then
             Col.Remove(CurrentPosition)
             Col.Add(SectionKey, , CurrentPosition - 1)
-        ElseIf Move = 2 Then
+        ElseIf Move = 2 And CurrentPosition < Col.Count Then
             Col.Remove(CurrentPosition)
             Col.Add(SectionKey, , , CurrentPosition)
         ElseIf Move = 3 Then
@@ -533,10 +536,10 @@ Module BookCollection
         Next i
         If CurrentPosition = 0 Then Exit Sub
         'Change the current position
-        If Move = 1 Then
+        If Move = 1 And CurrentPosition > 1 Then
             Col.Remove(CurrentPosition)
             Col.Add(LayoutKey, , CurrentPosition - 1)
-        ElseIf Move = 2 Then
+        ElseIf Move = 2 And CurrentPosition < Col.Count Then
             Col.Remove(CurrentPosition)
             Col.Add(LayoutKey, , , CurrentPosition)
         ElseIf Move = 3 Then
@@ -573,7 +576,7 @@ Module BookCollection
         Dim I2
         Dim LocalCount As Integer
         For I2 = 1 To SectionKeys.Count
-            If Left(SectionKeys.Item(I2), Len(BookKey)) = BookKey Then LocalCount = LocalCount + 1
+            If GetParentBookKey(SectionKeys.Item(I2)) = BookKey Then LocalCount = LocalCount + 1
         Next I2
         CountSections = LocalCount
     End Function
@@ -581,7 +584,7 @@ Module BookCollection
         Dim I2
         Dim LocalCount As Integer
         For I2 = 1 To LayoutKeys.Count
-            If Left(LayoutKeys.Item(I2), Len(SectionKey)) = SectionKey Then LocalCount = LocalCount + 1
+            If GetParentSectionKey(LayoutKeys.Item(I2)) = SectionKey Then LocalCount = LocalCount + 1
         Next I2
         CountLayouts = LocalCount
     End Function
@@ -1337,9 +1340,12 @@ Module BookCollection
                     pMSM.Reset()
                     pMSM.SetMapFrame(pMapFrame)
                     ' Map series default pages are local to the frame, so PageNumber is shifted by
-                    ' StartingPage. A page past the frame's last page is clamped to its last page.
+                    ' StartingPage. A page past the frame's last page is clamped to its last page, and
+                    ' one before its first page to its first page.
                     If PageNumber > pMSM.StartingPage + pMSM.PageCount - 1 Then
                         pMSM.SetDefaultPageNumber(pMSM.PageCount, pKey)
+                    ElseIf PageNumber < pMSM.StartingPage Then
+                        pMSM.SetDefaultPageNumber(1, pKey)
                     Else
                         pMSM.SetDefaultPageNumber(PageNumber - pMSM.StartingPage + 1, pKey)
                     End If
@@ -1379,6 +1385,8 @@ Module BookCollection
                     pMSM.SetMapFrame(pMapFrame)
                     If iPp > pMSM.StartingPage + pMSM.PageCount - 1 Then
                         pMSM.SetDefaultPageNumber(pMSM.PageCount, pKey)
+                    ElseIf iPp < pMSM.StartingPage Then
+                        pMSM.SetDefaultPageNumber(1, pKey)
                     Else
                         pMSM.SetDefaultPageNumber(iPp - pMSM.StartingPage + 1, pKey)
                     End If
@@ -1394,6 +1402,8 @@ Module BookCollection
                     pMSM.SetMapFrame(pMapFrame)
                     If PageNumber > pMSM.StartingPage + pMSM.PageCount - 1 Then
                         pMSM.SetDefaultPageNumber(pMSM.PageCount, pKey)
+                    ElseIf PageNumber < pMSM.StartingPage Then
+                        pMSM.SetDefaultPageNumber(1, pKey)
                     Else
                         pMSM.SetDefaultPageNumber(PageNumber - pMSM.StartingPage + 1, pKey)
                     End If
@@ -1454,7 +1464,7 @@ Module BookCollection
         SectionCol = New Collection
         For ix = 1 To SectionKeys.Count
             SectionKey = SectionKeys.Item(ix)
-            If Left(SectionKey, Len(BookKey)) = BookKey Then
+            If GetParentBookKey(SectionKey) = BookKey Then
                 SectionCol.Add(SectionKey)
             End If
         Next ix
@@ -1624,8 +1634,9 @@ Module BookCollection
                             ' Each sub page n goes in after position 2n-1, so it lands between
                             ' master pages. Example: master M1,M2,M3 with sub pages S1,S2 gives
                             ' M1,S1,M2,M3 and then M1,S1,M2,S2,M3. Later inserts see the positions
-                            ' already shifted by earlier ones.
-                            SubPageCol.Add(SubPageKey & "$" & Cnt2, , , Cnt2 * 2 - 1)
+                            ' already shifted by earlier ones. Sub pages past the master's last
+                            ' page go to the end.
+                            SubPageCol.Add(SubPageKey & "$" & Cnt2, , , Math.Min(Cnt2 * 2 - 1, SubPageCol.Count))
                         Next Cnt2
                     ElseIf Substitute = "AddAtPage" Then
                         ' The first inserted page becomes position AddPageNumber, because the

@@ -81,6 +81,10 @@ Public Class BookTests
         Assert.Equal({"MapBook0002", "MapBook0003", "MapBook0001"}, Items(Manager.BookKeys))
         Manager.MoveBook("MapBook0002", Move.MoveBottom)
         Assert.Equal({"MapBook0003", "MapBook0001", "MapBook0002"}, Items(Manager.BookKeys))
+        ' The first book up and the last book down stay where they are.
+        Manager.MoveBook("MapBook0003", Move.MoveUp)
+        Manager.MoveBook("MapBook0002", Move.MoveDown)
+        Assert.Equal({"MapBook0003", "MapBook0001", "MapBook0002"}, Items(Manager.BookKeys))
     End Sub
 
     <Fact>
@@ -94,6 +98,12 @@ Public Class BookTests
         Assert.Equal({"MapBook0002Section0001"}, Items(Manager.SectionKeys("MapBook0002")))
         Manager.MoveTemplate(T & "3", Move.MoveUp)
         Manager.MoveTemplate(T & "1", Move.MoveDown)
+        Assert.Equal({T & "3", T & "1", T & "2"}, Items(Manager.TemplateKeys(S)))
+        Manager.MoveSection(B & "Section0003", Move.MoveUp)
+        Manager.MoveSection(S, Move.MoveDown)
+        Manager.MoveTemplate(T & "3", Move.MoveUp)
+        Manager.MoveTemplate(T & "2", Move.MoveDown)
+        Assert.Equal({B & "Section0003", S2, S}, Items(Manager.SectionKeys(B)))
         Assert.Equal({T & "3", T & "1", T & "2"}, Items(Manager.TemplateKeys(S)))
         Assert.Equal({S2 & "Template0001"}, Items(Manager.TemplateKeys(S2)))
     End Sub
@@ -113,6 +123,23 @@ Public Class BookTests
         Manager.RemoveBook("MapBook0002")
         Assert.Equal({B}, Items(Manager.BookKeys))
         Assert.Equal(0, Manager.AllTemplateCount)
+    End Sub
+
+    <Fact>
+    Public Sub KeepsApartItemsWhoseKeysStartWithAnothersKey()
+        ' The thousandth and the ten thousandth book and section.
+        Const B1 As String = "MapBook1000", S1 As String = B1 & "Section1000", S10 As String = B1 & "Section10000"
+        Dim Manager As Object = Start()
+        Open(B1, S1, S1 & "Template0001", S10, S10 & "Template0001", "MapBook10000", "MapBook10000Section0001")
+        Assert.Equal({S1 & "Template0001"}, Items(Manager.TemplateKeys(S1)))
+        Assert.Equal(1, Manager.SectionPageCount(S1))
+        Assert.Equal(2, Manager.SectionCount(B1))
+        Manager.MoveSection(S1, Move.MoveBottom)
+        Assert.Equal({S10, S1}, Items(Manager.SectionKeys(B1)))
+        Manager.RemoveSection(S1)
+        Assert.Equal({S10 & "Template0001"}, Items(Manager.AllTemplateKeys))
+        Manager.RemoveBook(B1)
+        Assert.Equal({"MapBook10000Section0001"}, Items(Manager.SectionKeys("MapBook10000")))
     End Sub
 
     <Fact>

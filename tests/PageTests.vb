@@ -126,6 +126,12 @@ Public Class PageTests
         Assert.Equal({"1$1", "1$2", "2$1", "2$2", "1$3"}, PageList("AddMethod", "AddAtPage", "AddPageNumber", 9))
         Assert.Equal({"1$1", "2$2", "1$3"}, PageList("Method", "Substitute", "SubstituteMethod", "SubstituteAlternating"))
         Assert.Equal({"1$1", "2$1", "2$2"}, PageList("Method", "Substitute", "SubstituteMethod", "SubstitutePages", "SubstitutePageList", "2"))
+        ' Alternating pages past the master's last page go to the end.
+        Dim Manager As Object = Start()
+        Open(B, S, T, T2)
+        Place(Manager, T2, Series(1, 2))
+        Manager.SectionProperties(S).SetProperty(T2, Settings("Method", "Add", "AddMethod", "AddAlternating"))
+        Assert.Equal({T & "$1", T2 & "$1", T2 & "$2"}, Items(Manager.SectionPageTemplateKeys(S)))
     End Sub
 
     <Fact>
