@@ -8,8 +8,9 @@ Imports ESRI.ArcGIS.esriSystem
 
 
 ''' <summary>
-''' Books, sections and layouts are linked only through key prefixes: a section key is its book key
-''' followed by "Section", and a layout key its section key followed by "Template". Order lives only
+''' Books, sections and layouts are linked only through their keys: a section key is its book key
+''' followed by "Section", and a layout key its section key followed by "Template", so the parent key
+''' is the part before the first of these words, not any text prefix. Order lives only
 ''' in the *Keys collections, and the name, property, layout and template collections are looked up
 ''' by key. Keys must be unique within a collection, because Collection.Add raises an error on a
 ''' duplicate key.
