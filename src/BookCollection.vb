@@ -257,7 +257,7 @@ Module BookCollection
         Dim i
         Dim LocalIndex
         Dim Found As Boolean
-        Dim TempKey As String, ParentKey As String
+        Dim ParentKey As String
         Dim ParentProperties As IPropertySet
         Dim ParentDefaultTemplate As String
         Dim Col As Collection
@@ -608,14 +608,12 @@ Module BookCollection
         GetParentBookKey = Left(SectionKey, InStr(SectionKey, "Section", vbTextCompare) - 1)
     End Function
     Function CountTemplatePages(ByVal TemplateKey As String)
-        Dim ie As Object = 1
         'Count total number of pages in the template
-        Dim lh As Object, lf As Object, lh2 As Object, i As Object, x As Object, s As Object, q As Object, lg As Object
-        Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt4 As Object, Cnt5 As Object
+        Dim lh As Object, lh2 As Object
+        Dim Cnt As Object, Cnt2 As Object, Cnt5 As Object
         Dim pElement As ESRI.ArcGIS.Carto.IElement, pElement2 As ESRI.ArcGIS.Carto.IElement
         Dim pEnumElement As ESRI.ArcGIS.Carto.IEnumElement, pGraphicsContainer As ESRI.ArcGIS.Carto.IGraphicsContainer
         Dim pGroupElement As ESRI.ArcGIS.Carto.IGroupElement, pGroupElement2 As ESRI.ArcGIS.Carto.IGroupElement
-        Dim MasterTemplateTitle As String
         Dim pNewLayouts As Collection
         Dim pMapFrame As ESRI.ArcGIS.Carto.IMapFrame
         Dim pMapFrames As Collection
@@ -750,15 +748,12 @@ Module BookCollection
     ''' greater than 0 caps every list at that many entries, and 0 means no limit.
     ''' </summary>
     Function GetTemplatePageNames(ByVal TemplateKey As String, Optional ByRef MaxPageNumber As Integer = 0) As Collection
-        Dim ActualPageName, ForcedPageName, ThemeName As String
+        Dim ForcedPageName, ThemeName As String
         Dim bHasForcedNames As Boolean
         Dim ActualPageNumber As Object
-        Dim ForcedPageNames As Object
-        Dim KeyType
-        Dim ActualPageKey As String
         Dim RawDefaultPageNumber
-        Dim lh As Object, lf As Object, lh2 As Object, i As Object, x As Short, s As Object, q As Object, lg As Object
-        Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt4 As Object, Cnt5 As Object
+        Dim lh As Object, lf As Object, lh2 As Object, x As Short, q As Object, lg As Object
+        Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt5 As Object
         Dim pElement As ESRI.ArcGIS.Carto.IElement, pElement2 As ESRI.ArcGIS.Carto.IElement
         Dim pEnumElement As ESRI.ArcGIS.Carto.IEnumElement, pGraphicsContainer As ESRI.ArcGIS.Carto.IGraphicsContainer
         Dim pGroupElement As ESRI.ArcGIS.Carto.IGroupElement, pGroupElement2 As ESRI.ArcGIS.Carto.IGroupElement
@@ -777,7 +772,6 @@ Module BookCollection
         Dim pSIM As FENDEVEXSeriesIndex.FENDEVEXSeriesIndexManager
         Dim pThemFrames As Collection
         Dim pTSM As FENDEVEXThemes.FENDEVEXThematicSeriesManager
-        Dim pThemNames As ESRI.ArcGIS.esriSystem.IPropertySet
         Dim SectionKey As String
         pLTM = New MLCTOCLayouts.MLCTOCLayoutsManager
         ActiveLayout = pLTM.ActiveKey
@@ -1031,14 +1025,12 @@ Module BookCollection
         GetTemplatePageNames = pNewPageNames
     End Function
     Function GetTemplateDefaultPage(ByVal TemplateKey As String)
-        Dim ie As Object = 1
         'Find the highest first page number
-        Dim lh As Object, lf As Object, lh2 As Object, i As Object, x As Object, s As Object, q As Object, lg As Object
-        Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt4 As Object, DefaultThemePage As Object
+        Dim lh As Object, lh2 As Object
+        Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt4 As Object
         Dim pElement As ESRI.ArcGIS.Carto.IElement, pElement2 As ESRI.ArcGIS.Carto.IElement
         Dim pEnumElement As ESRI.ArcGIS.Carto.IEnumElement, pGraphicsContainer As ESRI.ArcGIS.Carto.IGraphicsContainer
         Dim pGroupElement As ESRI.ArcGIS.Carto.IGroupElement, pGroupElement2 As ESRI.ArcGIS.Carto.IGroupElement
-        Dim MasterTemplateTitle As String
         Dim pNewLayouts As Collection
         Dim pMapFrame As ESRI.ArcGIS.Carto.IMapFrame
         Dim pMapFrames As Collection
@@ -1203,12 +1195,11 @@ Module BookCollection
     ''' and does not change this module's collections.
     ''' </summary>
     Sub ChangeTemplateDefaultPage(ByVal TemplateKey As String, ByRef PageNumber As Integer)
-        Dim lh As Object, lf As Object, lh2 As Object, i As Object, x As Object, s As Object, q As Object, lg As Object
-        Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt4 As Object
+        Dim lh As Object, lh2 As Object
+        Dim Cnt As Object, Cnt2 As Object
         Dim pElement As ESRI.ArcGIS.Carto.IElement, pElement2 As ESRI.ArcGIS.Carto.IElement
         Dim pEnumElement As ESRI.ArcGIS.Carto.IEnumElement, pGraphicsContainer As ESRI.ArcGIS.Carto.IGraphicsContainer
         Dim pGroupElement As ESRI.ArcGIS.Carto.IGroupElement, pGroupElement2 As ESRI.ArcGIS.Carto.IGroupElement
-        Dim MasterTemplateTitle As String
         Dim pNewLayouts As Collection
         Dim pMapFrame As ESRI.ArcGIS.Carto.IMapFrame
         Dim pMapFrames As Collection
@@ -1458,10 +1449,8 @@ Module BookCollection
     ''' Sums the section page counts. Numbering restarts do not affect this total.
     ''' </summary>
     Function CountBookPages(ByVal BookKey As String)
-        Dim ie As Object = 1
         'Find the total number of pages in a book
         Dim ix As Object, Cnt As Object, SectionCol As Collection, SectionKey As String
-        Dim Cnt2 As Object, Cnt3 As Object
         SectionCol = New Collection
         For ix = 1 To SectionKeys.Count
             SectionKey = SectionKeys.Item(ix)
@@ -1485,7 +1474,7 @@ Module BookCollection
         Dim SectionNumberContinues As Boolean
         Dim NewSectionNumber As Integer
         Dim PartialStartNumber As Integer
-        Dim Cnt As Object, Cnt2 As Integer, ix As Object, Cnt3 As Object, Cnt4 As Object
+        Dim Cnt As Object, Cnt2 As Integer, ix As Object
         Dim CurrentSectionKey As String
         Dim ColSections As Collection
         Dim pProps As ESRI.ArcGIS.esriSystem.IPropertySet
@@ -1529,7 +1518,7 @@ Module BookCollection
     Private Function ParseOutPages(ByRef sPageList As String) As Collection
         'returns a collection of page numbers
         Dim Pages() As String
-        Dim wPage1, wPage2, iPage1, iPage2 As Integer
+        Dim wPage1, iPage1, iPage2 As Integer
         Dim iPage As Integer
         Dim wPages() As String
         Dim PageCol As Collection
@@ -1573,9 +1562,7 @@ Module BookCollection
     ''' substituted according to their settings. Returns Nothing when the section has no layouts.
     ''' </summary>
     Function GetSectionPageTemplates(ByRef SectionKey As String) As Collection
-        Dim NewCollection As Collection
-        Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt4 As Object, Cnt5 As Object, i As Object, ix As Object, C2 As Object
-        Dim LType As String
+        Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt4 As Object
         Dim Substitute As String, Substitute2 As String, Part As String
         Dim SubPage As Integer, Cnt6 As Integer
         Dim SubPageKey As String

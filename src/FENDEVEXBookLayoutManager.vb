@@ -300,7 +300,6 @@ Public Class FENDEVEXBookLayoutManager
     End Sub
     Public Sub UpdateTemplate(ByVal TemplateKey As String)
         Dim PageLayout As IPageLayout
-        Dim Templates As Collection
         Dim pApplication As IApplication
         Dim pMxDocument As IMxDocument
         Dim pObjectCopy As IObjectCopy
