@@ -1474,7 +1474,7 @@ Module BookCollection
         Dim SectionNumberContinues As Boolean
         Dim NewSectionNumber As Integer
         Dim PartialStartNumber As Integer
-        Dim Cnt As Object, Cnt2 As Integer, ix As Object
+        Dim Cnt2 As Integer, ix As Object
         Dim CurrentSectionKey As String
         Dim ColSections As Collection
         Dim pProps As ESRI.ArcGIS.esriSystem.IPropertySet
@@ -1487,7 +1487,6 @@ Module BookCollection
         BookKey = GetParentBookKey(SectionKey)
         ColSections = GetSectionKeys(BookKey)
         'Determine section start page number
-        Cnt = 1
         PartialStartNumber = 1
         For ix = 1 To ColSections.Count
             CurrentSectionKey = ColSections.Item(ix)
@@ -1507,8 +1506,7 @@ Module BookCollection
                 Exit For
             End If
         Next ix
-        Cnt = PartialStartNumber
-        GetStartingPageNumber = Cnt
+        GetStartingPageNumber = PartialStartNumber
     End Function
     ''' <summary>
     ''' Turns text such as "1, 3-5" into 1,3,4,5. Spaces are dropped and ranges are inclusive. Items

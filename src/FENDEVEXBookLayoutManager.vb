@@ -91,10 +91,8 @@ Public Class FENDEVEXBookLayoutManager
     ''' </summary>
     Public ReadOnly Property TemplateDefaultPage(ByVal Key As String)
         Get
-            Dim PageNumber
             If ExistsInCollection((BookCollection.GetAllLayoutKeys), Key) = False Then Return 0
-            PageNumber = BookCollection.GetTemplateDefaultPage(Key)
-            Return PageNumber
+            Return BookCollection.GetTemplateDefaultPage(Key)
         End Get
     End Property
     ''' <summary>
@@ -215,18 +213,14 @@ Public Class FENDEVEXBookLayoutManager
     ''' </summary>
     Public ReadOnly Property TemplateName(ByVal TemplateKey As String) As String
         Get
-            Dim RtnValue As String
             If ExistsInCollection(BookCollection.GetAllLayoutKeys, TemplateKey) = False Then Return ""
-            RtnValue = BookCollection.GetAllLayoutNames(TemplateKey)
-            Return RtnValue
+            Return BookCollection.GetAllLayoutNames(TemplateKey)
         End Get
     End Property
     Public ReadOnly Property SectionName(ByVal SectionKey As String) As String
         Get
-            Dim RtnValue As String
             If ExistsInCollection(BookCollection.GetAllSectionKeys, SectionKey) = False Then Return ""
-            RtnValue = BookCollection.GetAllSectionNames(SectionKey)
-            Return RtnValue
+            Return BookCollection.GetAllSectionNames(SectionKey)
         End Get
     End Property
     ''' <summary>
@@ -235,26 +229,20 @@ Public Class FENDEVEXBookLayoutManager
     ''' </summary>
     Public ReadOnly Property SectionProperties(ByVal SectionKey As String) As IPropertySet
         Get
-            Dim RtnValue As IPropertySet
             If ExistsInCollection(BookCollection.GetAllSectionKeys, SectionKey) = False Then Return Nothing
-            RtnValue = BookCollection.GetAllSectionProperties(SectionKey)
-            Return RtnValue
+            Return BookCollection.GetAllSectionProperties(SectionKey)
         End Get
     End Property
     Public ReadOnly Property BookName(ByVal BookKey As String) As String
         Get
-            Dim RtnValue As String
             If ExistsInCollection(BookCollection.GetBookKeys, BookKey) = False Then Return ""
-            RtnValue = BookCollection.GetBookNames(BookKey)
-            Return RtnValue
+            Return BookCollection.GetBookNames(BookKey)
         End Get
     End Property
     Public ReadOnly Property Template(ByVal TemplateKey As String) As IPageLayout
         Get
-            Dim RtnValue As IPageLayout
             If ExistsInCollection(BookCollection.GetAllLayoutKeys, TemplateKey) = False Then Return Nothing
-            RtnValue = BookCollection.GetLayouts(TemplateKey)
-            Return RtnValue
+            Return BookCollection.GetLayouts(TemplateKey)
         End Get
     End Property
     ''' <summary>
@@ -285,8 +273,7 @@ Public Class FENDEVEXBookLayoutManager
 
         ' AppRef gives the running ArcMap application, so this only works when the class is loaded
         ' inside ArcMap.
-        Dim app As Object = CreateObject("esriFramework.AppRef")
-        pApplication = CType(app, IApplication)
+        pApplication = CreateObject("esriFramework.AppRef")
 
         If ExistsInCollection(BookCollection.GetAllLayoutKeys, TemplateKey) = False Then Exit Sub
 
@@ -304,8 +291,7 @@ Public Class FENDEVEXBookLayoutManager
         Dim pMxDocument As IMxDocument
         Dim pObjectCopy As IObjectCopy
 
-        Dim app As Object = CreateObject("esriFramework.AppRef")
-        pApplication = CType(app, IApplication)
+        pApplication = CreateObject("esriFramework.AppRef")
 
         pMxDocument = pApplication.Document
 
@@ -343,8 +329,7 @@ Public Class FENDEVEXBookLayoutManager
         pLicenseInitialized = False
         If Common_Functions.LicenseLevel(pLicenseInitialized) < 2 Then Exit Sub
 
-        Dim app As Object = CreateObject("esriFramework.AppRef")
-        appNew = CType(app, IApplication)
+        appNew = CreateObject("esriFramework.AppRef")
 
         Key = MakeLayoutKey(SectionKey)
         Templates = BookCollection.GetLayoutNames(SectionKey)
@@ -411,8 +396,7 @@ Public Class FENDEVEXBookLayoutManager
             Err.Raise(vbObjectError + 513, "FENDEVEXBookLayoutManager.Copy", "Key does not exist in Layout Collection")
         End If
 
-        Dim app As Object = CreateObject("esriFramework.AppRef")
-        appNew = CType(app, IApplication)
+        appNew = CreateObject("esriFramework.AppRef")
 
         Layouts = BookCollection.GetLayouts
 
@@ -444,8 +428,7 @@ Public Class FENDEVEXBookLayoutManager
         pLicenseInitialized = False
         If Common_Functions.LicenseLevel(pLicenseInitialized) < 2 Then Exit Sub
 
-        Dim app As Object = CreateObject("esriFramework.AppRef")
-        appNew = CType(app, IApplication)
+        appNew = CreateObject("esriFramework.AppRef")
 
         Key = MakeLayoutKey(SectionKey)
         NewName = "Template 1"

@@ -91,8 +91,7 @@ Partial Public Class clsExtension
 
     Public ReadOnly Property ID() As UID Implements IExtension.ID
         Get
-            Dim pUID As UID
-            Return pUID
+            Return Nothing
         End Get
     End Property
 
