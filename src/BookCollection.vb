@@ -417,10 +417,6 @@ Module BookCollection
     ''' Only BookKeys is reordered, because the other book collections are keyed and unordered.
     ''' </summary>
     Sub ChangeBookPosition(ByRef BookKey As String, ByRef Move As Object)
-        ' Move = 1 = Up
-        ' Move = 2 = Down
-        ' Move = 3 = Start
-        ' Move = 4 = End
         Dim i
         Dim TempKey As String
         Dim CurrentPosition As Object = 0
@@ -433,36 +429,32 @@ Module BookCollection
         Next i
         If CurrentPosition = 0 Then Exit Sub
         ' The first book does not move up, nor the last book down.
-        If Move = 1 And CurrentPosition > 1 Then
+        If Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveUp And CurrentPosition > 1 Then
             BookKeys.Remove(CurrentPosition)
             ' Inserting before the old position minus one moves the book up one place. Example:
             ' A,B,C with B moved up becomes B,A,C.
             BookKeys.Add(BookKey, , CurrentPosition - 1)
             Exit Sub
         End If
-        If Move = 2 And CurrentPosition < BookKeys.Count Then
+        If Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveDown And CurrentPosition < BookKeys.Count Then
             BookKeys.Remove(CurrentPosition)
             ' After removal the next book occupies the old position, so inserting after it moves
             ' the book down one place. Example: A,B,C with B moved down becomes A,C,B.
             BookKeys.Add(BookKey, , , CurrentPosition)
             Exit Sub
         End If
-        If Move = 3 Then
+        If Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveTop Then
             BookKeys.Remove(CurrentPosition)
             BookKeys.Add(BookKey, , 1)
             Exit Sub
         End If
-        If Move = 4 Then
+        If Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveBottom Then
             BookKeys.Remove(CurrentPosition)
             BookKeys.Add(BookKey)
             Exit Sub
         End If
     End Sub
     Sub ChangeSectionPosition(ByRef SectionKey As String, ByRef Move As Object)
-        ' Move = 1 = Up
-        ' Move = 2 = Down
-        ' Move = 3 = Start
-        ' Move = 4 = End
         Dim i
         Dim j
         Dim Key As String
@@ -481,16 +473,16 @@ Module BookCollection
         Next i
         If CurrentPosition = 0 Then Exit Sub
         'Change the current position
-        If Move = 1 And CurrentPosition > 1 Then
+        If Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveUp And CurrentPosition > 1 Then
             Col.Remove(CurrentPosition)
             Col.Add(SectionKey, , CurrentPosition - 1)
-        ElseIf Move = 2 And CurrentPosition < Col.Count Then
+        ElseIf Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveDown And CurrentPosition < Col.Count Then
             Col.Remove(CurrentPosition)
             Col.Add(SectionKey, , , CurrentPosition)
-        ElseIf Move = 3 Then
+        ElseIf Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveTop Then
             Col.Remove(CurrentPosition)
             Col.Add(SectionKey, , 1)
-        ElseIf Move = 4 Then
+        ElseIf Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveBottom Then
             Col.Remove(CurrentPosition)
             Col.Add(SectionKey)
         End If
@@ -515,10 +507,6 @@ Module BookCollection
         Next i
     End Sub
     Sub ChangeLayoutPosition(ByRef LayoutKey As String, ByRef Move As Object)
-        ' Move = 1 = Up
-        ' Move = 2 = Down
-        ' Move = 3 = Start
-        ' Move = 4 = End
         Dim i
         Dim j
         Dim Key As String
@@ -537,16 +525,16 @@ Module BookCollection
         Next i
         If CurrentPosition = 0 Then Exit Sub
         'Change the current position
-        If Move = 1 And CurrentPosition > 1 Then
+        If Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveUp And CurrentPosition > 1 Then
             Col.Remove(CurrentPosition)
             Col.Add(LayoutKey, , CurrentPosition - 1)
-        ElseIf Move = 2 And CurrentPosition < Col.Count Then
+        ElseIf Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveDown And CurrentPosition < Col.Count Then
             Col.Remove(CurrentPosition)
             Col.Add(LayoutKey, , , CurrentPosition)
-        ElseIf Move = 3 Then
+        ElseIf Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveTop Then
             Col.Remove(CurrentPosition)
             Col.Add(LayoutKey, , 1)
-        ElseIf Move = 4 Then
+        ElseIf Move = FENDEVEXBookLayoutManager.FENDEVEX_Move.MoveBottom Then
             Col.Remove(CurrentPosition)
             Col.Add(LayoutKey)
         End If
