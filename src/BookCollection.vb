@@ -103,7 +103,7 @@ Module BookCollection
     End Function
     Function GetLayoutNames(ByRef SectionKey As String) As Collection
         Dim Col As New Collection
-        Dim ColKeys As New Collection
+        Dim ColNames As New Collection
         Dim i
         Dim Key As String
         Dim Name As String
@@ -116,13 +116,13 @@ Module BookCollection
         For i = 1 To Col.Count
             Key = Col.Item(i)
             Name = LayoutNames.Item(Key)
-            ColKeys.Add(Name, Key)
+            ColNames.Add(Name, Key)
         Next i
-        GetLayoutNames = ColKeys
+        GetLayoutNames = ColNames
     End Function
     Function GetSectionNames(ByRef BookKey As String) As Collection
         Dim Col As New Collection
-        Dim ColKeys As New Collection
+        Dim ColNames As New Collection
         Dim i
         Dim Key As String
         Dim Name As String
@@ -135,9 +135,9 @@ Module BookCollection
         For i = 1 To Col.Count
             Key = Col.Item(i)
             Name = SectionNames.Item(Key)
-            ColKeys.Add(Name, Key)
+            ColNames.Add(Name, Key)
         Next i
-        GetSectionNames = ColKeys
+        GetSectionNames = ColNames
     End Function
     Function GetBookNames() As Collection
         GetBookNames = BookNames
@@ -739,19 +739,19 @@ Module BookCollection
         Dim ForcedPageName, ThemeName As String
         Dim bHasForcedNames As Boolean
         Dim ActualPageNumber As Object
-        Dim RawDefaultPageNumber
+        Dim PageNumberOffset
         Dim lh As Object, lf As Object, lh2 As Object, x As Short, q As Object, lg As Object
         Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt5 As Object
         Dim pElement As ESRI.ArcGIS.Carto.IElement, pElement2 As ESRI.ArcGIS.Carto.IElement
         Dim pEnumElement As ESRI.ArcGIS.Carto.IEnumElement, pGraphicsContainer As ESRI.ArcGIS.Carto.IGraphicsContainer
         Dim pGroupElement As ESRI.ArcGIS.Carto.IGroupElement, pGroupElement2 As ESRI.ArcGIS.Carto.IGroupElement
-        Dim MasterTemplateTitle As String
+        Dim ThemeTitle As String
         Dim pNewLayouts As Collection, pNewPageNames As Collection
         Dim pMapFrame As ESRI.ArcGIS.Carto.IMapFrame
         Dim pMapFrames As Collection
         Dim pMSM As FENDEVEXMapSeries.FENDEVEXMapSeriesManager
         Dim pPageList As ESRI.ArcGIS.esriSystem.IPropertySet
-        Dim pModifiedPageNames As ESRI.ArcGIS.esriSystem.IPropertySet
+        Dim pThemePageNames As ESRI.ArcGIS.esriSystem.IPropertySet
         Dim pLTM As MLCTOCLayouts.MLCTOCLayoutsManager
         Dim pMxDocument As ESRI.ArcGIS.ArcMapUI.IMxDocument
         Dim ActiveLayout As String
@@ -841,9 +841,9 @@ Module BookCollection
         SectionKey = GetParentSectionKey(TemplateKey)
         ' The section start is turned into an offset added to every local page number. A start of
         ' 0, returned for an unknown section, is held at an offset of 0.
-        RawDefaultPageNumber = GetStartingPageNumber(SectionKey)
-        RawDefaultPageNumber = RawDefaultPageNumber - 1
-        If RawDefaultPageNumber < 0 Then RawDefaultPageNumber = 0
+        PageNumberOffset = GetStartingPageNumber(SectionKey)
+        PageNumberOffset = PageNumberOffset - 1
+        If PageNumberOffset < 0 Then PageNumberOffset = 0
         'Get the number of pages defined on map frames
         'Final page count needs to be the max page number defined by each frame
         Cnt = 1
@@ -877,11 +877,11 @@ Module BookCollection
         'within this page list and ignore theme interval page names
         'Add the page names to a property set
         pPageList = New ESRI.ArcGIS.esriSystem.PropertySet
-        pModifiedPageNames = New ESRI.ArcGIS.esriSystem.PropertySet
+        pThemePageNames = New ESRI.ArcGIS.esriSystem.PropertySet
         For lh = 1 To Cnt
             ' Keys are section-local page numbers and values start as book-wide numbers. Example:
             ' a section starting at page 5 gives an offset of 4, so key "1" holds "5".
-            pPageList.SetProperty(CStr(lh), CStr(RawDefaultPageNumber + lh))
+            pPageList.SetProperty(CStr(lh), CStr(PageNumberOffset + lh))
             'Exit the loop when we have reached the next lowest value of maxpagenumber
             If MaxPageNumber > 0 And lh >= MaxPageNumber Then Exit For
         Next lh
@@ -900,7 +900,7 @@ Module BookCollection
                     ' If the stored text is longer than the plain default number, an earlier map
                     ' frame has already supplied a name, so this name is appended after a space.
                     ' Otherwise the default number is replaced.
-                    If Len(ForcedPageName) > Len(CStr((RawDefaultPageNumber + q + ActualPageNumber - 1))) Then
+                    If Len(ForcedPageName) > Len(CStr((PageNumberOffset + q + ActualPageNumber - 1))) Then
                         ForcedPageName = ForcedPageName & " " & pMSM.PageName(q)
                     Else
                         ForcedPageName = pMSM.PageName(q)
@@ -913,7 +913,7 @@ Module BookCollection
         Next lh
         'Add theme names to property set
         For lh = 1 To Cnt5
-            pModifiedPageNames.SetProperty(CStr(lh), CStr(RawDefaultPageNumber + lh))
+            pThemePageNames.SetProperty(CStr(lh), CStr(PageNumberOffset + lh))
             'Exit the loop when we have reached the next lowest value of maxpagenumber
             If MaxPageNumber > 0 And lh >= MaxPageNumber Then Exit For
         Next lh
@@ -923,16 +923,16 @@ Module BookCollection
             pTSM.SetMapFrame(pMapFrame)
             For q = 1 To pTSM.PageCount
                 'Make a theme name from this page
-                ForcedPageName = pModifiedPageNames.GetProperty(CStr(q))
+                ForcedPageName = pThemePageNames.GetProperty(CStr(q))
                 ThemeName = pTSM.ThemeID(q)
                 ' Uses the same length test as for map names. A second theme frame appends its
                 ' theme name to the first instead of replacing it.
-                If Len(ForcedPageName) > Len(CStr(RawDefaultPageNumber + q)) Then
+                If Len(ForcedPageName) > Len(CStr(PageNumberOffset + q)) Then
                     ForcedPageName = ForcedPageName & " " & pTSM.ThemeName(ThemeName)
                 Else
                     ForcedPageName = pTSM.ThemeName(ThemeName)
                 End If
-                pModifiedPageNames.SetProperty(CStr(q), ForcedPageName)
+                pThemePageNames.SetProperty(CStr(q), ForcedPageName)
                 'Exit the loop when we have reached the next lowest value of maxpagenumber
                 If MaxPageNumber > 0 And q >= MaxPageNumber Then Exit For
             Next q
@@ -940,8 +940,8 @@ Module BookCollection
         'Now create the proper names collection
         pNewPageNames = New Collection
         If pThemFrames.Count > 0 And pMapFrames.Count > 0 Then
-            For q = 1 To pModifiedPageNames.Count
-                MasterTemplateTitle = pModifiedPageNames.GetProperty(CStr(q))
+            For q = 1 To pThemePageNames.Count
+                ThemeTitle = pThemePageNames.GetProperty(CStr(q))
                 'Add the property set values from the map frame with the sub page number only
                 For lf = 1 To pPageList.Count
                     If q <= 1 Then
@@ -953,9 +953,9 @@ Module BookCollection
                         x = (q - 1) * Cnt + lf
                     End If
                     If bHasForcedNames Then
-                        ForcedPageName = MasterTemplateTitle & " - " & pPageList.GetProperty(CStr(lf)) & " (" & RawDefaultPageNumber + x & ")"
+                        ForcedPageName = ThemeTitle & " - " & pPageList.GetProperty(CStr(lf)) & " (" & PageNumberOffset + x & ")"
                     Else
-                        ForcedPageName = MasterTemplateTitle & " - Sheet: " & pPageList.GetProperty(CStr(lf)) & " (" & RawDefaultPageNumber + x & ")"
+                        ForcedPageName = ThemeTitle & " - Sheet: " & pPageList.GetProperty(CStr(lf)) & " (" & PageNumberOffset + x & ")"
                     End If
                     pNewPageNames.Add(ForcedPageName)
                     If MaxPageNumber > 0 And pNewPageNames.Count >= MaxPageNumber Then Exit For
@@ -967,7 +967,7 @@ Module BookCollection
             If pThemFrames.Count > 0 Then
                 'Add the property set values from the theme frame
                 For lh2 = 1 To Cnt5
-                    pNewPageNames.Add(pModifiedPageNames.GetProperty(CStr(lh2)) & " (" & RawDefaultPageNumber + lh2 & ")")
+                    pNewPageNames.Add(pThemePageNames.GetProperty(CStr(lh2)) & " (" & PageNumberOffset + lh2 & ")")
                     If MaxPageNumber > 0 And lh2 >= MaxPageNumber Then Exit For
                 Next lh2
             Else
@@ -975,7 +975,7 @@ Module BookCollection
                     'add the property set values from the map frame
                     For lh2 = 1 To Cnt
                         If bHasForcedNames Then
-                            pNewPageNames.Add(pPageList.GetProperty(CStr(lh2)) & " (" & RawDefaultPageNumber + lh2 & ")")
+                            pNewPageNames.Add(pPageList.GetProperty(CStr(lh2)) & " (" & PageNumberOffset + lh2 & ")")
                         Else
                             ' A map frame without page names yields the bare book-wide number,
                             ' with no number in brackets appended.
@@ -997,7 +997,7 @@ Module BookCollection
                     ' frames. Because the count grows with each add, each later index page extends
                     ' the list by one.
                     If lg > pNewPageNames.Count Then
-                        ForcedPageName = pSIM.PageName(lg) & " (" & RawDefaultPageNumber + lg & ")"
+                        ForcedPageName = pSIM.PageName(lg) & " (" & PageNumberOffset + lg & ")"
                         pNewPageNames.Add(ForcedPageName)
                     End If
                     If MaxPageNumber > 0 And lg >= MaxPageNumber Then Exit For
@@ -1008,7 +1008,7 @@ Module BookCollection
         'This can be true for a section that is not divided into pages.
         'The section page name would be the only page name
         If pIndexFrames.Count = 0 And pMapFrames.Count = 0 And pThemFrames.Count = 0 Then
-            pNewPageNames.Add(CStr(RawDefaultPageNumber + 1))
+            pNewPageNames.Add(CStr(PageNumberOffset + 1))
         End If
         GetTemplatePageNames = pNewPageNames
     End Function
@@ -1549,7 +1549,7 @@ Module BookCollection
     ''' </summary>
     Function GetSectionPageTemplates(ByRef SectionKey As String) As Collection
         Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt4 As Object
-        Dim Substitute As String, Substitute2 As String, Part As String
+        Dim AddMethod As String, SubstitutePageList As String, SubstituteMethod As String
         Dim SubPage As Integer, Cnt6 As Integer
         Dim SubPageKey As String
         Dim SubPageProps As ESRI.ArcGIS.esriSystem.IPropertySet
@@ -1596,13 +1596,13 @@ Module BookCollection
                 MethodFromProps = SubPageProps.GetProperty("Method")
                 If MethodFromProps = "Add" Then
                     'Last section page and above
-                    Substitute = SubPageProps.GetProperty("AddMethod")
-                    If Substitute = "AddToEnd" Then
+                    AddMethod = SubPageProps.GetProperty("AddMethod")
+                    If AddMethod = "AddToEnd" Then
                         'Do nothing, but write properties
                         For Cnt3 = 1 To CountTemplatePages(SubPageKey)
                             SubPageCol.Add(SubPageKey & "$" & Cnt3)
                         Next Cnt3
-                    ElseIf Substitute = "AddAlternating" Then
+                    ElseIf AddMethod = "AddAlternating" Then
                         'Do the alternating
                         For Cnt2 = 1 To CountTemplatePages(SubPageKey)
                             ' Each sub page n goes in after position 2n-1, so it lands between
@@ -1612,7 +1612,7 @@ Module BookCollection
                             ' page go to the end.
                             SubPageCol.Add(SubPageKey & "$" & Cnt2, , , Math.Min(Cnt2 * 2 - 1, SubPageCol.Count))
                         Next Cnt2
-                    ElseIf Substitute = "AddAtPage" Then
+                    ElseIf AddMethod = "AddAtPage" Then
                         ' The first inserted page becomes position AddPageNumber, because the
                         ' insert goes after the position before it. Example: AddPageNumber 3
                         ' inserts S1 after position 2. A number past the end is clamped to insert
@@ -1629,8 +1629,8 @@ Module BookCollection
                         Next Cnt2
                     End If
                 Else
-                    Part = SubPageProps.GetProperty("SubstituteMethod")
-                    If Part = "SubstituteAlternating" Then
+                    SubstituteMethod = SubPageProps.GetProperty("SubstituteMethod")
+                    If SubstituteMethod = "SubstituteAlternating" Then
                         Cnt6 = CountTemplatePages(SubPageKey)
                         If Cnt6 > SubPageCol.Count Then Cnt6 = SubPageCol.Count
                         'Do the alternating
@@ -1644,12 +1644,12 @@ Module BookCollection
                                 SubPageCol.Remove(Cnt2)
                             End If
                         Next Cnt2
-                    ElseIf Part = "SubstitutePages" Then
+                    ElseIf SubstituteMethod = "SubstitutePages" Then
                         ' Only a single number is honoured here, as the first position to replace.
                         ' Anything non-numeric starts at position 1.
-                        Substitute2 = SubPageProps.GetProperty("SubstitutePageList")
-                        If IsNumeric(Substitute2) Then
-                            SubPage = CInt(Substitute2)
+                        SubstitutePageList = SubPageProps.GetProperty("SubstitutePageList")
+                        If IsNumeric(SubstitutePageList) Then
+                            SubPage = CInt(SubstitutePageList)
                         Else
                             'Next code may not be necessary, but leave as is
                             SubPage = 1
