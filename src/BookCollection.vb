@@ -741,7 +741,7 @@ Module BookCollection
         Dim ActualPageNumber As Object
         Dim PageNumberOffset
         Dim lh As Object, lf As Object, lh2 As Object, x As Short, q As Object, lg As Object
-        Dim Cnt As Object, Cnt2 As Object, Cnt3 As Object, Cnt5 As Object
+        Dim Cnt As Object, Cnt2 As Object, Cnt5 As Object
         Dim pElement As ESRI.ArcGIS.Carto.IElement, pElement2 As ESRI.ArcGIS.Carto.IElement
         Dim pEnumElement As ESRI.ArcGIS.Carto.IEnumElement, pGraphicsContainer As ESRI.ArcGIS.Carto.IGraphicsContainer
         Dim pGroupElement As ESRI.ArcGIS.Carto.IGroupElement, pGroupElement2 As ESRI.ArcGIS.Carto.IGroupElement
@@ -862,15 +862,6 @@ Module BookCollection
             pTSM.SetMapFrame(pMapFrame)
             Cnt2 = pTSM.PageCount
             If Cnt2 > Cnt5 Then Cnt5 = Cnt2
-        Next lh
-        'Find the index frame with the greatest number of pages
-        Cnt3 = 1
-        For lh = 1 To pIndexFrames.Count
-            pGroupElement = pIndexFrames.Item(lh)
-            pSIM.Reset()
-            pSIM.SetIndexElement(pGroupElement)
-            Cnt2 = pSIM.PageCount
-            If Cnt2 > Cnt3 Then Cnt3 = Cnt2
         Next lh
         'MaxPageNumber has been set from a page list for this section/layout
         'Therefore, we want to store only the names associated with pages

@@ -266,10 +266,8 @@ Public Class FENDEVEXBookLayoutManager
 
     Public Sub ActivateTemplate(ByVal TemplateKey As String)
         Dim Template As IPageLayout
-        Dim Templates As Collection
         Dim pApplication As IApplication
         Dim pMxDocument As IMxDocument
-        Dim MasterTemplate As String
 
         ' AppRef gives the running ArcMap application, so this only works when the class is loaded
         ' inside ArcMap.
@@ -279,8 +277,6 @@ Public Class FENDEVEXBookLayoutManager
 
         pMxDocument = pApplication.Document
         Template = BookCollection.GetLayouts(TemplateKey)
-        Templates = BookCollection.GetLayoutTemplates()
-        MasterTemplate = Templates(TemplateKey)
 
         ' Activating a template means making its stored layout the document's page layout.
         pMxDocument.PageLayout = Template
@@ -449,7 +445,6 @@ Public Class FENDEVEXBookLayoutManager
         End If
 
         pMxDoc = appNew.Document
-        Templates = BookCollection.GetLayouts
         pObjectCopy = New ObjectCopyClass
         NewLayout = pObjectCopy.Copy(pMxDoc.PageLayout)
 
