@@ -318,7 +318,7 @@ Public Class FENDEVEXBookLayoutManager
         Dim Templates As Collection
         Dim pTemplates As ITemplates
         Dim MasterTemplate As String
-        Dim m_UIProperties As IPropertySet
+        Dim UIProperties As IPropertySet
         Dim SectionProperties As IPropertySet
         Dim pLicenseInitialized As Boolean
 
@@ -363,21 +363,21 @@ Public Class FENDEVEXBookLayoutManager
         SectionProperties = Me.SectionProperties(SectionKey)
         ' Default UI settings for a new template: add to the end of the section, from page 1, with
         ' alternating substitution.
-        m_UIProperties = New PropertySetClass
-        m_UIProperties.SetProperty("Method", "Add")
-        m_UIProperties.SetProperty("AddMethod", "AddToEnd")
-        m_UIProperties.SetProperty("AddPageNumber", 1)
-        m_UIProperties.SetProperty("SubstituteMethod", "SubstituteAlternating")
-        m_UIProperties.SetProperty("SubstitutePageList", 1)
+        UIProperties = New PropertySetClass
+        UIProperties.SetProperty("Method", "Add")
+        UIProperties.SetProperty("AddMethod", "AddToEnd")
+        UIProperties.SetProperty("AddPageNumber", 1)
+        UIProperties.SetProperty("SubstituteMethod", "SubstituteAlternating")
+        UIProperties.SetProperty("SubstitutePageList", 1)
 
         ' TemplateCount is read after the add, so a value of 1 means this is the section's first
         ' template and it becomes the section's MasterTemplate. Later templates only get their own
         ' UI settings.
         If TemplateCount <= 1 Then
             SectionProperties.SetProperty("MasterTemplate", Key)
-            SectionProperties.SetProperty(Key, m_UIProperties)
+            SectionProperties.SetProperty(Key, UIProperties)
         Else
-            SectionProperties.SetProperty(Key, m_UIProperties)
+            SectionProperties.SetProperty(Key, UIProperties)
         End If
     End Sub
     ''' <summary>
@@ -408,7 +408,7 @@ Public Class FENDEVEXBookLayoutManager
         Dim appNew As IApplication
         Dim Templates As Collection
         Dim pTemplates As ITemplates
-        Dim m_UIProperties As IPropertySet
+        Dim UIProperties As IPropertySet
         Dim SectionProperties As IPropertySet
         Dim Key As String
         Dim NewLayout As IPageLayout
@@ -469,18 +469,18 @@ Public Class FENDEVEXBookLayoutManager
         TemplateCount = Me.TemplateCount(SectionKey)
 
         SectionProperties = Me.SectionProperties(SectionKey)
-        m_UIProperties = New PropertySetClass
-        m_UIProperties.SetProperty("Method", "Add")
-        m_UIProperties.SetProperty("AddMethod", "AddToEnd")
-        m_UIProperties.SetProperty("AddPageNumber", 1)
-        m_UIProperties.SetProperty("SubstituteMethod", "SubstituteAlternating")
-        m_UIProperties.SetProperty("SubstitutePageList", 1)
+        UIProperties = New PropertySetClass
+        UIProperties.SetProperty("Method", "Add")
+        UIProperties.SetProperty("AddMethod", "AddToEnd")
+        UIProperties.SetProperty("AddPageNumber", 1)
+        UIProperties.SetProperty("SubstituteMethod", "SubstituteAlternating")
+        UIProperties.SetProperty("SubstitutePageList", 1)
 
         If TemplateCount <= 1 Then
             SectionProperties.SetProperty("MasterTemplate", Key)
-            SectionProperties.SetProperty(Key, m_UIProperties)
+            SectionProperties.SetProperty(Key, UIProperties)
         Else
-            SectionProperties.SetProperty(Key, m_UIProperties)
+            SectionProperties.SetProperty(Key, UIProperties)
         End If
     End Sub
     Public Sub AddNewSection(ByVal BookKey As String)
