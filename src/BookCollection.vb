@@ -562,19 +562,19 @@ Module BookCollection
         CountBooks = BookKeys.Count
     End Function
     Function CountSections(ByRef BookKey As String)
-        Dim I2
+        Dim i
         Dim LocalCount As Integer
-        For I2 = 1 To SectionKeys.Count
-            If GetParentBookKey(SectionKeys.Item(I2)) = BookKey Then LocalCount = LocalCount + 1
-        Next I2
+        For i = 1 To SectionKeys.Count
+            If GetParentBookKey(SectionKeys.Item(i)) = BookKey Then LocalCount = LocalCount + 1
+        Next i
         CountSections = LocalCount
     End Function
     Function CountLayouts(ByRef SectionKey As String)
-        Dim I2
+        Dim i
         Dim LocalCount As Integer
-        For I2 = 1 To LayoutKeys.Count
-            If GetParentSectionKey(LayoutKeys.Item(I2)) = SectionKey Then LocalCount = LocalCount + 1
-        Next I2
+        For i = 1 To LayoutKeys.Count
+            If GetParentSectionKey(LayoutKeys.Item(i)) = SectionKey Then LocalCount = LocalCount + 1
+        Next i
         CountLayouts = LocalCount
     End Function
     Function CountAllLayouts()
