@@ -602,7 +602,6 @@ Module BookCollection
         Dim pElement As ESRI.ArcGIS.Carto.IElement, pElement2 As ESRI.ArcGIS.Carto.IElement
         Dim pEnumElement As ESRI.ArcGIS.Carto.IEnumElement, pGraphicsContainer As ESRI.ArcGIS.Carto.IGraphicsContainer
         Dim pGroupElement As ESRI.ArcGIS.Carto.IGroupElement, pGroupElement2 As ESRI.ArcGIS.Carto.IGroupElement
-        Dim pNewLayouts As Collection
         Dim pMapFrame As ESRI.ArcGIS.Carto.IMapFrame
         Dim pMapFrames As Collection
         Dim pMSM As FENDEVEXMapSeries.FENDEVEXMapSeriesManager
@@ -624,8 +623,7 @@ Module BookCollection
             pMxDocument = TheApp.Document
             pPageLayout = pMxDocument.PageLayout
         Else
-            pNewLayouts = GetLayouts()
-            pPageLayout = pNewLayouts.Item(TemplateKey)
+            pPageLayout = GetLayouts().Item(TemplateKey)
         End If
 
         'Get the number of pages defined on map frames
@@ -746,7 +744,7 @@ Module BookCollection
         Dim pEnumElement As ESRI.ArcGIS.Carto.IEnumElement, pGraphicsContainer As ESRI.ArcGIS.Carto.IGraphicsContainer
         Dim pGroupElement As ESRI.ArcGIS.Carto.IGroupElement, pGroupElement2 As ESRI.ArcGIS.Carto.IGroupElement
         Dim ThemeTitle As String
-        Dim pNewLayouts As Collection, pNewPageNames As Collection
+        Dim pNewPageNames As Collection
         Dim pMapFrame As ESRI.ArcGIS.Carto.IMapFrame
         Dim pMapFrames As Collection
         Dim pMSM As FENDEVEXMapSeries.FENDEVEXMapSeriesManager
@@ -769,8 +767,7 @@ Module BookCollection
             pMxDocument = TheApp.Document
             pPageLayout = pMxDocument.PageLayout
         Else
-            pNewLayouts = GetLayouts()
-            pPageLayout = pNewLayouts.Item(TemplateKey)
+            pPageLayout = GetLayouts().Item(TemplateKey)
         End If
         pMapFrames = New Collection
         pIndexFrames = New Collection
@@ -1010,7 +1007,6 @@ Module BookCollection
         Dim pElement As ESRI.ArcGIS.Carto.IElement, pElement2 As ESRI.ArcGIS.Carto.IElement
         Dim pEnumElement As ESRI.ArcGIS.Carto.IEnumElement, pGraphicsContainer As ESRI.ArcGIS.Carto.IGraphicsContainer
         Dim pGroupElement As ESRI.ArcGIS.Carto.IGroupElement, pGroupElement2 As ESRI.ArcGIS.Carto.IGroupElement
-        Dim pNewLayouts As Collection
         Dim pMapFrame As ESRI.ArcGIS.Carto.IMapFrame
         Dim pMapFrames As Collection
         Dim pMSM As FENDEVEXMapSeries.FENDEVEXMapSeriesManager
@@ -1031,8 +1027,7 @@ Module BookCollection
             pMxDocument = TheApp.Document
             pPageLayout = pMxDocument.PageLayout
         Else
-            pNewLayouts = GetLayouts()
-            pPageLayout = pNewLayouts.Item(TemplateKey)
+            pPageLayout = GetLayouts().Item(TemplateKey)
         End If
 
         'Get the number of pages defined on map frames
@@ -1179,7 +1174,6 @@ Module BookCollection
         Dim pElement As ESRI.ArcGIS.Carto.IElement, pElement2 As ESRI.ArcGIS.Carto.IElement
         Dim pEnumElement As ESRI.ArcGIS.Carto.IEnumElement, pGraphicsContainer As ESRI.ArcGIS.Carto.IGraphicsContainer
         Dim pGroupElement As ESRI.ArcGIS.Carto.IGroupElement, pGroupElement2 As ESRI.ArcGIS.Carto.IGroupElement
-        Dim pNewLayouts As Collection
         Dim pMapFrame As ESRI.ArcGIS.Carto.IMapFrame
         Dim pMapFrames As Collection
         Dim pMSM As FENDEVEXMapSeries.FENDEVEXMapSeriesManager
@@ -1200,8 +1194,7 @@ Module BookCollection
             pMxDocument = TheApp.Document
             pPageLayout = pMxDocument.PageLayout
         Else
-            pNewLayouts = GetLayouts()
-            pPageLayout = pNewLayouts.Item(TemplateKey)
+            pPageLayout = GetLayouts().Item(TemplateKey)
         End If
 
         'Get the number of pages defined on map frames
