@@ -82,7 +82,7 @@ Public Class FENDEVEXBookLayoutManager
     ''' </summary>
     Public ReadOnly Property TemplatePageCount(ByVal TemplateKey As String)
         Get
-            If ExistsInCollection((BookCollection.GetAllLayoutKeys), TemplateKey) = False Then Return 0
+            If ExistsInCollection(BookCollection.GetAllLayoutKeys, TemplateKey) = False Then Return 0
             Return BookCollection.CountTemplatePages(TemplateKey)
         End Get
     End Property
@@ -91,7 +91,7 @@ Public Class FENDEVEXBookLayoutManager
     ''' </summary>
     Public ReadOnly Property TemplateDefaultPage(ByVal Key As String)
         Get
-            If ExistsInCollection((BookCollection.GetAllLayoutKeys), Key) = False Then Return 0
+            If ExistsInCollection(BookCollection.GetAllLayoutKeys, Key) = False Then Return 0
             Return BookCollection.GetTemplateDefaultPage(Key)
         End Get
     End Property
@@ -100,7 +100,7 @@ Public Class FENDEVEXBookLayoutManager
     ''' </summary>
     Public ReadOnly Property PartialTemplatePageNames(ByVal Key As String, ByVal MaxPageNumber As Integer) As Collection
         Get
-            If ExistsInCollection((BookCollection.GetAllLayoutKeys), Key) = False Then Return Nothing
+            If ExistsInCollection(BookCollection.GetAllLayoutKeys, Key) = False Then Return Nothing
             Return BookCollection.GetTemplatePageNames(Key, MaxPageNumber)
         End Get
     End Property
@@ -109,7 +109,7 @@ Public Class FENDEVEXBookLayoutManager
     ''' </summary>
     Public ReadOnly Property SectionPageCount(ByVal SectionKey As String)
         Get
-            If ExistsInCollection((BookCollection.GetAllSectionKeys), SectionKey) = False Then Return 0
+            If ExistsInCollection(BookCollection.GetAllSectionKeys, SectionKey) = False Then Return 0
             Return BookCollection.CountSectionPages(SectionKey)
         End Get
     End Property
@@ -118,7 +118,7 @@ Public Class FENDEVEXBookLayoutManager
     ''' </summary>
     Public ReadOnly Property BookPageCount(ByVal BookKey As String)
         Get
-            If ExistsInCollection((BookCollection.GetBookKeys), BookKey) = False Then Return 0
+            If ExistsInCollection(BookCollection.GetBookKeys, BookKey) = False Then Return 0
             Return BookCollection.CountBookPages(BookKey)
         End Get
     End Property
@@ -139,7 +139,7 @@ Public Class FENDEVEXBookLayoutManager
             Dim BookKey As String
             Dim aSectionKey As String
 
-            If ExistsInCollection((BookCollection.GetAllSectionKeys), SectionKey) = False Then Return 0
+            If ExistsInCollection(BookCollection.GetAllSectionKeys, SectionKey) = False Then Return 0
 
             BookKey = BookCollection.GetParentBookKey(SectionKey)
             SectionKeys = BookCollection.GetSectionKeys(BookKey)
@@ -260,7 +260,7 @@ Public Class FENDEVEXBookLayoutManager
     ''' Unknown template keys are ignored without notice.
     ''' </summary>
     Public Sub SetTemplateDefaultPage(ByRef Key As String, ByRef PageNumber As Integer)
-        If ExistsInCollection((BookCollection.GetAllLayoutKeys), Key) = False Then Exit Sub
+        If ExistsInCollection(BookCollection.GetAllLayoutKeys, Key) = False Then Exit Sub
         BookCollection.ChangeTemplateDefaultPage(Key, PageNumber)
     End Sub
 
@@ -291,7 +291,7 @@ Public Class FENDEVEXBookLayoutManager
 
         pMxDocument = pApplication.Document
 
-        If ExistsInCollection((BookCollection.GetAllLayoutKeys), TemplateKey) Then
+        If ExistsInCollection(BookCollection.GetAllLayoutKeys, TemplateKey) Then
             ' A copy is stored so that later edits to the document's page layout do not change the
             ' saved template.
             pObjectCopy = New ObjectCopyClass
@@ -301,12 +301,12 @@ Public Class FENDEVEXBookLayoutManager
 
     End Sub
     Public Sub UpdateSectionProperties(ByVal SectionKey As String, ByRef SectionProperties As IPropertySet)
-        If ExistsInCollection((BookCollection.GetAllSectionKeys), SectionKey) Then
+        If ExistsInCollection(BookCollection.GetAllSectionKeys, SectionKey) Then
             BookCollection.ChangeSectionProperties(SectionKey, SectionProperties)
         End If
     End Sub
     Public Sub UpdateBookProperties(ByVal BookKey As String, ByRef BookProperties As IPropertySet)
-        If ExistsInCollection((BookCollection.GetBookKeys), BookKey) = True Then
+        If ExistsInCollection(BookCollection.GetBookKeys, BookKey) = True Then
             BookCollection.ChangeBookProperties(BookKey, BookProperties)
         End If
     End Sub
@@ -388,7 +388,7 @@ Public Class FENDEVEXBookLayoutManager
         Dim appNew As IApplication
         Dim Layouts As Collection
 
-        If ExistsInCollection((BookCollection.GetAllLayoutKeys), LayoutKey) = False Then
+        If ExistsInCollection(BookCollection.GetAllLayoutKeys, LayoutKey) = False Then
             Err.Raise(vbObjectError + 513, "FENDEVEXBookLayoutManager.Copy", "Key does not exist in Layout Collection")
         End If
 
@@ -674,30 +674,30 @@ Public Class FENDEVEXBookLayoutManager
     ''' key is ignored.
     ''' </summary>
     Public Sub RenameTemplate(ByVal TemplateKey As String, ByRef Name As String)
-        If ExistsInCollection((BookCollection.GetAllLayoutKeys), TemplateKey) = False Then Exit Sub
+        If ExistsInCollection(BookCollection.GetAllLayoutKeys, TemplateKey) = False Then Exit Sub
         BookCollection.ChangeLayoutName(TemplateKey, Name)
     End Sub
     Public Sub RenameSection(ByVal SectionKey As String, ByRef Name As String)
-        If ExistsInCollection((BookCollection.GetAllSectionKeys), SectionKey) = False Then Exit Sub
+        If ExistsInCollection(BookCollection.GetAllSectionKeys, SectionKey) = False Then Exit Sub
         BookCollection.ChangeSectionName(SectionKey, Name)
     End Sub
     Public Sub RenameBook(ByVal BookKey As String, ByRef Name As String)
-        If ExistsInCollection((BookCollection.GetBookKeys), BookKey) = False Then Exit Sub
+        If ExistsInCollection(BookCollection.GetBookKeys, BookKey) = False Then Exit Sub
         BookCollection.ChangeBookName(BookKey, Name)
     End Sub
     ''' <summary>
     ''' Unknown keys are ignored. The movement value is passed on unchanged.
     ''' </summary>
     Public Sub MoveBook(ByVal BookKey As String, ByRef Movement As FENDEVEX_Move)
-        If ExistsInCollection((BookCollection.GetBookKeys), BookKey) = False Then Exit Sub
+        If ExistsInCollection(BookCollection.GetBookKeys, BookKey) = False Then Exit Sub
         BookCollection.ChangeBookPosition(BookKey, Movement)
     End Sub
     Public Sub MoveSection(ByVal SectionKey As String, ByRef Movement As FENDEVEX_Move)
-        If ExistsInCollection((BookCollection.GetAllSectionKeys), SectionKey) = False Then Exit Sub
+        If ExistsInCollection(BookCollection.GetAllSectionKeys, SectionKey) = False Then Exit Sub
         BookCollection.ChangeSectionPosition(SectionKey, Movement)
     End Sub
     Public Sub MoveTemplate(ByVal TemplateKey As String, ByRef Movement As FENDEVEX_Move)
-        If ExistsInCollection((BookCollection.GetAllLayoutKeys), TemplateKey) = False Then Exit Sub
+        If ExistsInCollection(BookCollection.GetAllLayoutKeys, TemplateKey) = False Then Exit Sub
         BookCollection.ChangeLayoutPosition(TemplateKey, Movement)
     End Sub
 
