@@ -658,15 +658,15 @@ Public Class FENDEVEXBookLayoutManager
     ''' </summary>
     Private Function ExistsInCollection(ByRef pCollection As Collection, ByRef pItem As Object) As Boolean
         Dim ItemExists As Boolean
-        Dim i As Object, m As Object
+        Dim Item As Object, i As Object
         ItemExists = False
-        For m = 1 To pCollection.Count
-            i = pCollection.Item(m)
-            If i = pItem Then
+        For i = 1 To pCollection.Count
+            Item = pCollection.Item(i)
+            If Item = pItem Then
                 ItemExists = True
                 Exit For
             End If
-        Next m
+        Next i
         ExistsInCollection = ItemExists
     End Function
     ''' <summary>
